@@ -105,7 +105,7 @@ Public Sub vLogDirDelete(ByVal sModifiedFilePath As String)
         ' The match is a case-insensitive substring search. Only a hit at index 1 or later
         ' excludes the path: "windows\wmdrm\a" gives 8 and is skipped, while "wmdrm\a" gives 0 and
         ' is logged.
-        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes.Item("Path").Value))
+        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes("Path").Value))
         If i > 0 Then
             bFlag = True
             Exit For
@@ -126,7 +126,7 @@ Public Sub vLogDirCreate(ByVal sModifiedFilePath As String)
     Dim bFlag As Boolean = False
     Dim xe As System.Xml.XmlNodeList = exDoc.DocumentElement.GetElementsByTagName("Ex")
     For Each e As System.Xml.XmlNode In xe
-        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes.Item("Path").Value))
+        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes("Path").Value))
         If i > 0 Then
             bFlag = True
             Exit For
@@ -145,7 +145,7 @@ Public Sub vLogFileDelete(ByVal sModifiedFilePath As String)
     Dim bFlag As Boolean = False
     Dim xe As System.Xml.XmlNodeList = exDoc.DocumentElement.GetElementsByTagName("Ex")
     For Each e As System.Xml.XmlNode In xe
-        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes.Item("Path").Value))
+        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes("Path").Value))
         If i > 0 Then
             bFlag = True
             Exit For
@@ -165,7 +165,7 @@ Public Sub vLogFileEdit(ByVal sModifiedFilePath As String)
     Dim bFlag As Boolean = False
     Dim xe As System.Xml.XmlNodeList = exDoc.DocumentElement.GetElementsByTagName("Ex")
     For Each e As System.Xml.XmlNode In xe
-        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes.Item("Path").Value))
+        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes("Path").Value))
         If i > 0 Then
             bFlag = True
             Exit For
@@ -184,7 +184,7 @@ Public Sub vLogFileCreate(ByVal sModifiedFilePath As String)
     Dim bFlag As Boolean = False
     Dim xe As System.Xml.XmlNodeList = exDoc.DocumentElement.GetElementsByTagName("Ex")
     For Each e As System.Xml.XmlNode In xe
-        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes.Item("Path").Value))
+        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes("Path").Value))
         If i > 0 Then
             bFlag = True
             Exit For
@@ -208,7 +208,7 @@ Public Sub vLogFileRename(ByVal sOld As String, ByVal sNew As String)
     Dim bFlag As Boolean = False
     Dim xe As System.Xml.XmlNodeList = exDoc.DocumentElement.GetElementsByTagName("Ex")
     For Each e As System.Xml.XmlNode In xe
-        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes.Item("Path").Value))
+        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes("Path").Value))
         If i > 0 Then
             bFlag = True
             Exit For
@@ -228,7 +228,7 @@ Public Sub vLogDirRename(ByVal sOld As String, ByVal sNew As String)
     Dim bFlag As Boolean = False
     Dim xe As System.Xml.XmlNodeList = exDoc.DocumentElement.GetElementsByTagName("Ex")
     For Each e As System.Xml.XmlNode In xe
-        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes.Item("Path").Value))
+        Dim i As Integer = sWork.IndexOf(LCase(e.Attributes("Path").Value))
         If i > 0 Then
             bFlag = True
             Exit For
@@ -244,7 +244,9 @@ Public Sub vLogDirRename(ByVal sOld As String, ByVal sNew As String)
 End Sub
 
 Public Sub vLogException(ByVal exc As Exception)
-
+    Dim writer As New System.IO.StreamWriter(_sPath, True)
+    writer.WriteLine("<Exc Message=""" & exc.Message & """ />")
+    writer.Close()
 End Sub
 
 End Class
