@@ -18,7 +18,7 @@ Public Class WatcherRun
         For Each name As String In {"edit.txt", "del.txt", "ren.txt"}
             File.WriteAllText(Path.Combine(Folder, name), "before")
         Next
-        _process = StartMono(Path.Combine(CopyOfFilewatcher(), "filewatcher.exe"), Folder, Log)
+        _process = Process.Start(MonoRun(Path.Combine(CopyOfFilewatcher(), "filewatcher.exe"), Folder, Log))
         ' The folder is watched once a change in it reaches the log.
         Dim probe As Integer = 0
         WaitFor(Function()
@@ -28,7 +28,12 @@ Public Class WatcherRun
                 End Function, 60)
     End Sub
 
-    Function Logged(ByVal line As String) As Boolean
+    ''' <summary>
+    ''' Waits for the log line of a change to the item name (and newName, for a rename) in the folder.
+    ''' </summary>
+    Function Logged(ByVal kind As String, ByVal name As String, Optional ByVal newName As String = Nothing) As Boolean
+        Dim line As String = "<Upd Kind=""" & kind & """ Path=""" & Folder & "/" & name &
+            If(newName Is Nothing, "", """ newPath=""" & Folder & "/" & newName) & """ />"
         Return WaitFor(Function() LinesOf(Log).Contains(line))
     End Function
 
@@ -50,54 +55,54 @@ Public Class FilewatcherTests
     <Fact>
     Public Sub LogsFileCreated()
         File.WriteAllText(_w & "/new.txt", "x")
-        Assert.True(_run.Logged("<Upd Kind=""NewFile"" Path=""" & _w & "/new.txt"" />"))
+        Assert.True(_run.Logged("NewFile", "new.txt"))
     End Sub
 
     <Fact>
     Public Sub LogsFileWritten()
         File.AppendAllText(_w & "/edit.txt", "after")
-        Assert.True(_run.Logged("<Upd Kind=""EditFile"" Path=""" & _w & "/edit.txt"" />"))
+        Assert.True(_run.Logged("EditFile", "edit.txt"))
     End Sub
 
     <Fact>
     Public Sub LogsFileDeleted()
         File.Delete(_w & "/del.txt")
-        Assert.True(_run.Logged("<Upd Kind=""DelFile"" Path=""" & _w & "/del.txt"" />"))
+        Assert.True(_run.Logged("DelFile", "del.txt"))
     End Sub
 
     <Fact>
     Public Sub LogsFileRenamed()
         ' File.Move on Mono links the new name and unlinks the old one; Directory.Move renames.
         Directory.Move(_w & "/ren.txt", _w & "/renamed.txt")
-        Assert.True(_run.Logged("<Upd Kind=""RenFile"" Path=""" & _w & "/ren.txt"" newPath=""" & _w & "/renamed.txt"" />"))
+        Assert.True(_run.Logged("RenFile", "ren.txt", "renamed.txt"))
     End Sub
 
     <Fact>
     Public Sub LogsFolderCreated()
         Directory.CreateDirectory(_w & "/newdir")
-        Assert.True(_run.Logged("<Upd Kind=""NewDir"" Path=""" & _w & "/newdir"" />"))
+        Assert.True(_run.Logged("NewDir", "newdir"))
     End Sub
 
     <Fact>
     Public Sub LogsFolderDeleted()
         Directory.Delete(_w & "/deldir")
-        Assert.True(_run.Logged("<Upd Kind=""DelDir"" Path=""" & _w & "/deldir"" />"))
+        Assert.True(_run.Logged("DelDir", "deldir"))
     End Sub
 
     <Fact>
     Public Sub LogsFolderRenamed()
         Directory.Move(_w & "/rendir", _w & "/renameddir")
-        Assert.True(_run.Logged("<Upd Kind=""RenDir"" Path=""" & _w & "/rendir"" newPath=""" & _w & "/renameddir"" />"))
+        Assert.True(_run.Logged("RenDir", "rendir", "renameddir"))
     End Sub
 
     <Fact>
     Public Sub LogsChangesInSubfolders()
         Directory.CreateDirectory(_w & "/later")
-        Assert.True(_run.Logged("<Upd Kind=""NewDir"" Path=""" & _w & "/later"" />"))
+        Assert.True(_run.Logged("NewDir", "later"))
         File.WriteAllText(_w & "/later/a.txt", "x")
         File.WriteAllText(_w & "/sub/b.txt", "x")
-        Assert.True(_run.Logged("<Upd Kind=""NewFile"" Path=""" & _w & "/later/a.txt"" />"))
-        Assert.True(_run.Logged("<Upd Kind=""NewFile"" Path=""" & _w & "/sub/b.txt"" />"))
+        Assert.True(_run.Logged("NewFile", "later/a.txt"))
+        Assert.True(_run.Logged("NewFile", "sub/b.txt"))
     End Sub
 
     <Fact>
@@ -105,7 +110,7 @@ Public Class FilewatcherTests
         Directory.CreateDirectory(_w & "/WMDRM")
         File.WriteAllText(_w & "/WMDRM/x.txt", "x")
         File.WriteAllText(_w & "/after-exclusion.txt", "x")
-        Assert.True(_run.Logged("<Upd Kind=""NewFile"" Path=""" & _w & "/after-exclusion.txt"" />"))
+        Assert.True(_run.Logged("NewFile", "after-exclusion.txt"))
         Assert.DoesNotContain(LinesOf(_run.Log), Function(l) l.Contains("WMDRM"))
     End Sub
 
@@ -117,7 +122,7 @@ Public Class FilewatcherStartTests
     Public Sub FirstStartWritesExclusionsAndAnEmptyLog()
         Dim app As String = CopyOfFilewatcher(), dir As String = NewFolder()
         Dim log As String = Path.Combine(dir, "log.txt")
-        Dim p As Process = StartMono(Path.Combine(app, "filewatcher.exe"), dir, log)
+        Dim p As Process = Process.Start(MonoRun(Path.Combine(app, "filewatcher.exe"), dir, log))
         Dim exclusions As String = Path.Combine(app, "exclusion.txt")
         Assert.True(WaitFor(Function() LinesOf(exclusions).Any(Function(l) l.Contains("WMDRM"))))
         p.Kill()
@@ -130,7 +135,7 @@ Public Class FilewatcherStartTests
     Public Sub MissingFolderIsLoggedAndEndsTheProgram()
         Dim dir As String = NewFolder()
         Dim missing As String = Path.Combine(dir, "missing"), log As String = Path.Combine(dir, "log.txt")
-        Dim p As Process = StartMono(Path.Combine(CopyOfFilewatcher(), "filewatcher.exe"), missing, log)
+        Dim p As Process = Process.Start(MonoRun(Path.Combine(CopyOfFilewatcher(), "filewatcher.exe"), missing, log))
         Assert.True(p.WaitForExit(30000))
         Assert.Equal({"<Exc Message=""Directory '" & missing & "' doesn't exist."" />"}, LinesOf(log))
     End Sub
@@ -139,7 +144,7 @@ Public Class FilewatcherStartTests
     Public Sub FewerThanTwoArgumentsEndsAtOnceAndWritesNothing()
         Dim app As String = CopyOfFilewatcher(), dir As String = NewFolder()
         Dim before As String() = Directory.GetFiles(app)
-        Dim p As Process = StartMono(Path.Combine(app, "filewatcher.exe"), dir)
+        Dim p As Process = Process.Start(MonoRun(Path.Combine(app, "filewatcher.exe"), dir))
         Assert.True(p.WaitForExit(30000))
         Assert.Equal(before, Directory.GetFiles(app))
         Assert.Empty(Directory.GetFileSystemEntries(dir))

@@ -30,11 +30,14 @@ Module Programs
         Return app
     End Function
 
-    Function StartMono(ByVal exe As String, ByVal ParamArray args() As String) As Process
+    ''' <summary>
+    ''' How the README starts a program under Mono.
+    ''' </summary>
+    Function MonoRun(ByVal exe As String, ByVal ParamArray args() As String) As ProcessStartInfo
         Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a & """")))
         info.UseShellExecute = False
         info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Return Process.Start(info)
+        Return info
     End Function
 
     ''' <summary>

@@ -14,9 +14,7 @@ Public Class StarterTests
             "<Computer SDID=""CARD-7"" LogFileName=""office.log"" /></SDSync>")
         File.Copy(Path.Combine(Output("stubs/SDSync"), "SD Sync.exe"), Path.Combine(sync, "SD Sync.exe"))
 
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Output("002_FWStarterprogram/src"), "FWStarterprogram.exe") & """")
-        info.UseShellExecute = False
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim info As ProcessStartInfo = MonoRun(Path.Combine(Output("002_FWStarterprogram/src"), "FWStarterprogram.exe"))
         info.EnvironmentVariables("WINCE_PROGRAM_FILES") = pf
         Process.Start(info).WaitForExit(30000)
 
