@@ -56,6 +56,9 @@ Public Class FilewatcherTests
     Public Sub LogsFileCreated()
         File.WriteAllText(_w & "/new.txt", "x")
         Assert.True(_run.Logged("NewFile", "new.txt"))
+        ' The line stays well-formed XML whatever the name holds.
+        File.WriteAllText(_w & "/R&D.txt", "x")
+        Assert.True(_run.Logged("NewFile", "R&amp;D.txt"))
     End Sub
 
     <Fact>

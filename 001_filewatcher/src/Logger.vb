@@ -116,7 +116,7 @@ Public Sub vLogDirDelete(ByVal sModifiedFilePath As String)
         ' The log is opened in append mode and closed for every entry, so no handle stays open
         ' between events.
         Dim writer As New System.IO.StreamWriter(_sPath, True)
-        writer.WriteLine("<Upd Kind=""DelDir"" Path=""" & sModifiedFilePath & """ />")
+        writer.WriteLine("<Upd Kind=""DelDir"" Path=""" & sEscape(sModifiedFilePath) & """ />")
         writer.Close()
     End If
 End Sub
@@ -135,7 +135,7 @@ Public Sub vLogDirCreate(ByVal sModifiedFilePath As String)
     If Not bFlag Then
 
         Dim writer As New System.IO.StreamWriter(_sPath, True)
-        writer.WriteLine("<Upd Kind=""NewDir"" Path=""" & sModifiedFilePath & """ />")
+        writer.WriteLine("<Upd Kind=""NewDir"" Path=""" & sEscape(sModifiedFilePath) & """ />")
         writer.Close()
     End If
 End Sub
@@ -155,7 +155,7 @@ Public Sub vLogFileDelete(ByVal sModifiedFilePath As String)
     If Not bFlag Then
 
         Dim writer As New System.IO.StreamWriter(_sPath, True)
-        writer.WriteLine("<Upd Kind=""DelFile"" Path=""" & sModifiedFilePath & """ />")
+        writer.WriteLine("<Upd Kind=""DelFile"" Path=""" & sEscape(sModifiedFilePath) & """ />")
         writer.Close()
     End If
 End Sub
@@ -174,7 +174,7 @@ Public Sub vLogFileEdit(ByVal sModifiedFilePath As String)
     If Not bFlag Then
 
         Dim writer As New System.IO.StreamWriter(_sPath, True)
-        writer.WriteLine("<Upd Kind=""EditFile"" Path=""" & sModifiedFilePath & """ />")
+        writer.WriteLine("<Upd Kind=""EditFile"" Path=""" & sEscape(sModifiedFilePath) & """ />")
         writer.Close()
     End If
 End Sub
@@ -194,7 +194,7 @@ Public Sub vLogFileCreate(ByVal sModifiedFilePath As String)
     If Not bFlag Then
 
         Dim writer As New System.IO.StreamWriter(_sPath, True)
-        writer.WriteLine("<Upd Kind=""NewFile"" Path=""" & sModifiedFilePath & """ />")
+        writer.WriteLine("<Upd Kind=""NewFile"" Path=""" & sEscape(sModifiedFilePath) & """ />")
         writer.Close()
     End If
 End Sub
@@ -218,7 +218,7 @@ Public Sub vLogFileRename(ByVal sOld As String, ByVal sNew As String)
     If Not bFlag Then
 
         Dim writer As New System.IO.StreamWriter(_sPath, True)
-        writer.WriteLine("<Upd Kind=""RenFile"" Path=""" & sOld & """ newPath=""" & sNew & """ />")
+        writer.WriteLine("<Upd Kind=""RenFile"" Path=""" & sEscape(sOld) & """ newPath=""" & sEscape(sNew) & """ />")
         writer.Close()
     End If
 End Sub
@@ -238,14 +238,21 @@ Public Sub vLogDirRename(ByVal sOld As String, ByVal sNew As String)
     If Not bFlag Then
 
         Dim writer As New System.IO.StreamWriter(_sPath, True)
-        writer.WriteLine("<Upd Kind=""RenDir"" Path=""" & sOld & """ newPath=""" & sNew & """ />")
+        writer.WriteLine("<Upd Kind=""RenDir"" Path=""" & sEscape(sOld) & """ newPath=""" & sEscape(sNew) & """ />")
         writer.Close()
     End If
 End Sub
 
+''' <summary>
+''' Replaces the characters that would end or break a quoted XML attribute with entities.
+''' </summary>
+Private Shared Function sEscape(ByVal s As String) As String
+    Return s.Replace("&", "&amp;").Replace("<", "&lt;").Replace("""", "&quot;")
+End Function
+
 Public Sub vLogException(ByVal exc As Exception)
     Dim writer As New System.IO.StreamWriter(_sPath, True)
-    writer.WriteLine("<Exc Message=""" & exc.Message & """ />")
+    writer.WriteLine("<Exc Message=""" & sEscape(exc.Message) & """ />")
     writer.Close()
 End Sub
 
