@@ -6,8 +6,9 @@ Public Class StarterTests
         Dim sync As String = Path.Combine(pf, "SD Sync")
         Directory.CreateDirectory(sync)
         Directory.CreateDirectory(card & sync)
-        File.WriteAllText(Path.Combine(sync, "SD Path.txt"), card)
-        File.WriteAllText(Path.Combine(card & sync, "Identity.txt"), "CARD-7")
+        ' Both files end in a line break, as an editor saves them.
+        File.WriteAllText(Path.Combine(sync, "SD Path.txt"), card & vbCrLf)
+        File.WriteAllText(Path.Combine(card & sync, "Identity.txt"), "CARD-7" & vbCrLf)
         File.WriteAllText(Path.Combine(sync, "sdsync.dat"),
             "<SDSync><Computer SDID=""CARD-7"" LogFileName=""home.log"" />" &
             "<Computer SDID=""CARD-8"" LogFileName=""other.log"" />" &

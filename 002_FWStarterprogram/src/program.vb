@@ -27,14 +27,13 @@ Module program
     Public Sub main()
         special()
         ' This read sits outside the Try, so a missing file is not reported by the message box.
-        ' ReadToEnd keeps any trailing line break in the path.
         Dim SDNameSR As New StreamReader(PrgFldr & "\SD Sync\SD Path.txt")
-        SDName = SDNameSR.ReadToEnd
+        SDName = SDNameSR.ReadToEnd.TrimEnd(ControlChars.Cr, ControlChars.Lf)
         SDNameSR.Close()
         Try
             If File.Exists(SDName & PrgFldr & "\SD Sync\Identity.txt") Then
                 Dim SDIDSR As New StreamReader(SDName & PrgFldr & "\SD Sync\Identity.txt")
-                SDID = SDIDSR.ReadToEnd
+                SDID = SDIDSR.ReadToEnd.TrimEnd(ControlChars.Cr, ControlChars.Lf)
                 SDIDSR.Close()
             End If
             Dim xDoc As New Xml.XmlDocument
