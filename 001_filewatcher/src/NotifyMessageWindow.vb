@@ -69,7 +69,7 @@ Public Class NotifyMessageWindow
                 ' below.
                 Select Case fchnot.wEventId
                     'add a file or subdirectory item
-                    Case 2
+                    Case SHCNE.SHCNE_CREATE
                         pRen = New IntPtr(fchnot.dwItem1)
                         strDir = Marshal.PtrToStringUni(pRen)
                         e = New FileSystemEventArgs(_watcher.Path, strDir)
@@ -77,7 +77,7 @@ Public Class NotifyMessageWindow
                         vSetLastNotifTime(fchnot)
 
                         'added a new subdirectory
-                    Case 8 'also when moving a file into directory
+                    Case SHCNE.SHCNE_MKDIR 'also when moving a file into directory
                         pRen = New IntPtr(fchnot.dwItem1)
                         strDir = Marshal.PtrToStringUni(pRen)
                         e = New FileSystemEventArgs(_watcher.Path, strDir)
@@ -85,7 +85,7 @@ Public Class NotifyMessageWindow
                         vSetLastNotifTime(fchnot)
 
                         'deleted a subdirectory
-                    Case 16
+                    Case SHCNE.SHCNE_RMDIR
                         pRen = New IntPtr(fchnot.dwItem1)
                         strDir = Marshal.PtrToStringUni(pRen)
                         e = New FileSystemEventArgs(_watcher.Path, strDir)
@@ -93,7 +93,7 @@ Public Class NotifyMessageWindow
                         vSetLastNotifTime(fchnot)
 
                         'deleted a file or subdirectory item
-                    Case 4
+                    Case SHCNE.SHCNE_DELETE
                         pRen = New IntPtr(fchnot.dwItem1)
                         strDir = Marshal.PtrToStringUni(pRen)
                         e = New FileSystemEventArgs(_watcher.Path, strDir)
@@ -101,7 +101,7 @@ Public Class NotifyMessageWindow
                         vSetLastNotifTime(fchnot)
 
                         'item attributes have changed
-                    Case 8192
+                    Case SHCNE.SHCNE_UPDATEITEM
                         pRen = New IntPtr(fchnot.dwItem1)
                         str = Marshal.PtrToStringUni(pRen)
                         e = New FileSystemEventArgs(_watcher.Path, str)
@@ -110,7 +110,7 @@ Public Class NotifyMessageWindow
 
                     ' dwItem1 is the old name and dwItem2 the new; RenamedEventArgs takes the new
                     ' name before the old.
-                    Case 131072 'RENAME FOLDER
+                    Case SHCNE.SHCNE_RENAMEFOLDER
                         pRen = New IntPtr(fchnot.dwItem1)
                         strOldName = Marshal.PtrToStringUni(pRen)
                         pRen = New IntPtr(fchnot.dwItem2)
@@ -124,7 +124,7 @@ Public Class NotifyMessageWindow
                         vSetLastNotifTime(fchnot)
 
                         'Renamed a file or subdirectory item
-                    Case 1 'RENAME FILE
+                    Case SHCNE.SHCNE_RENAMEITEM
                         pRen = New IntPtr(fchnot.dwItem1)
                         strOldName = Marshal.PtrToStringUni(pRen)
                         pRen = New IntPtr(fchnot.dwItem2)
