@@ -48,8 +48,7 @@ Public Class NotifyMessageWindow
     Protected Overloads Overrides Sub WndProc(ByRef msg As Message)
         Dim fchnot As FILECHANGENOTIFY, e As FileSystemEventArgs
         Dim pRen As IntPtr, ren As RenamedEventArgs, strDir As String
-        Dim str As String, strNewName As Object, strOldName As Object
-        Dim strNewNameStr As String, strOldNameStr As String
+        Dim str As String, strNewName As String, strOldName As String
 
         If msg.Msg = WM_FILECHANGEINFO Then
             ' An empty LParam carries no notice; returning here skips both the free and the base
@@ -116,10 +115,7 @@ Public Class NotifyMessageWindow
                         pRen = New IntPtr(fchnot.dwItem2)
                         strNewName = Marshal.PtrToStringUni(pRen)
 
-                        strNewNameStr = CType(strNewName, String)
-                        strOldNameStr = CType(strOldName, String)
-
-                        ren = New RenamedEventArgs(_watcher.Path, strNewNameStr, strOldNameStr)
+                        ren = New RenamedEventArgs(_watcher.Path, strNewName, strOldName)
                         _watcher.OnDirRenamed(ren)
                         vSetLastNotifTime(fchnot)
 
@@ -130,10 +126,7 @@ Public Class NotifyMessageWindow
                         pRen = New IntPtr(fchnot.dwItem2)
                         strNewName = Marshal.PtrToStringUni(pRen)
 
-                        strNewNameStr = CType(strNewName, String)
-                        strOldNameStr = CType(strOldName, String)
-
-                        ren = New RenamedEventArgs(_watcher.Path, strNewNameStr, strOldNameStr)
+                        ren = New RenamedEventArgs(_watcher.Path, strNewName, strOldName)
                         _watcher.OnFileRenamed(ren)
                         vSetLastNotifTime(fchnot)
 
