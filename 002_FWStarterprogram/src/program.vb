@@ -17,10 +17,7 @@ Module program
     Private SDID As String
     Public Sub special()
         Dim sb As StringBuilder = New StringBuilder(255)
-        Dim sb1 As StringBuilder = New StringBuilder(255)
-        Dim capture As IntPtr
-        capture = GetCapture()
-        SHGetSpecialFolderPath(capture, sb, &H26, 0)
+        SHGetSpecialFolderPath(GetCapture(), sb, &H26, 0)
         PrgFldr = sb.ToString
     End Sub
 
