@@ -21,17 +21,15 @@ Public Sub New(ByVal sPath As String)
     _sPath = sPath
     If Not System.IO.File.Exists(sPath) Then
         Dim fs As New System.IO.FileStream(_sPath, System.IO.FileMode.OpenOrCreate)
-        Dim content As Char() = ""
         Dim sw As New System.IO.StreamWriter(fs)
-        sw.Write(content)
+        sw.Write("")
         sw.Close()
     End If
 
     If Not System.IO.File.Exists(cApp.GetAppPath & "\exclusion.txt") Then
         Dim fs As New System.IO.FileStream(cApp.GetAppPath & "\exclusion.txt", System.IO.FileMode.OpenOrCreate)
-        Dim content As Char() = "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & "<appSettings>" & vbCrLf & "</appSettings>"
         Dim sw As New System.IO.StreamWriter(fs)
-        sw.Write(content)
+        sw.Write("<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & "<appSettings>" & vbCrLf & "</appSettings>")
         sw.Close()
 
         ' Loads the skeleton just written so that new elements belong to this document and can be
@@ -69,9 +67,8 @@ End Sub
 ''' </summary>
 Private Sub vCreateLog(ByVal sName As String)
     Dim fs As New System.IO.FileStream(_sPath, System.IO.FileMode.OpenOrCreate)
-    Dim content As Char() = "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & "<appSettings>" & vbCrLf & "</appSettings>"
     Dim sw As New System.IO.StreamWriter(fs)
-    sw.Write(content)
+    sw.Write("<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & "<appSettings>" & vbCrLf & "</appSettings>")
     sw.Close()
 End Sub
 
