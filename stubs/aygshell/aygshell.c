@@ -181,12 +181,11 @@ static int below(const char *rel, const char *folder)
 static void move_watches(reg *r, const char *rel, const char *newrel)
 {
     char path[PATH_MAX];
-    char *old = strdup(rel);
     for (int i = 0; i < r->count; i++) {
-        if (!below(r->watches[i].rel, old))
+        if (!below(r->watches[i].rel, rel))
             continue;
         if (newrel) {
-            join(path, newrel, r->watches[i].rel + strlen(old) + (r->watches[i].rel[strlen(old)] == '/'));
+            join(path, newrel, r->watches[i].rel + strlen(rel) + (r->watches[i].rel[strlen(rel)] == '/'));
             free(r->watches[i].rel);
             r->watches[i].rel = strdup(path);
         } else {
@@ -195,7 +194,6 @@ static void move_watches(reg *r, const char *rel, const char *newrel)
             r->watches[i--] = r->watches[--r->count];
         }
     }
-    free(old);
 }
 
 /* A move whose other half has not come: the item left the watched tree. */
